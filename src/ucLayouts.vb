@@ -28,6 +28,7 @@ Partial Public Class ucLayouts
 
 #Region "Fields / Properties"
     Private dCellStyleR As DataGridViewCellStyle
+    Private bwCellStyle As DataGridViewCellStyle
     Private CellStyleNormale As DataGridViewCellStyle
     ''' <summary>
     ''' Starts at 1, so the control stays frozen until the palette's first Show event unfreezes it.
