@@ -44,7 +44,7 @@ Public Module Texts
     Public Const sFilterNameVis As String = "Visible"
     Public Const sAsInPaperspace As String = "New filter..."
     Public Const sNewFilter As String = "New filter" & vbCrLf
-    Public Const sFiltInput As String = "Layout names to show, as comma-separated patterns (* ? # [A-Z]):"
+    Public Const sFiltInput As String = "Comma-separated name patterns:"
     Public Const sSortByOrder As String = "Sort by tab order"
     Public Const sSortByName As String = "Sort by name"
     Public Const sSortReverse As String = "Sort by name, reversed"

@@ -927,7 +927,7 @@ Partial Public Class ucLayouts
         newItem.Tag = 8
 
         For Each c As ToolStripItem In myMenu.Items
-            If TypeName(c.Tag) <> "ToolStripSeparator" Then
+            If TypeName(c.Tag) <> "Integer" Then
                 If c.Tag = sCurFilter OrElse c.Text = sCurFilter Then
                     newItem = c
                     newItem.CheckOnClick = True
@@ -944,7 +944,7 @@ Partial Public Class ucLayouts
             Handles mnuFilter.ItemClicked
         Dim nTag As Int32 = mnuFilter.Tag
 
-        If TypeName(e.ClickedItem.Tag) = "ToolStripSeparator" Then
+        If TypeName(e.ClickedItem.Tag) = "Integer" Then
 
             Select Case e.ClickedItem.Tag
 
@@ -1045,7 +1045,7 @@ Partial Public Class ucLayouts
             For Each myMenuItem As ToolStripItem In mnuFilter.Items
                 If myMenuItem.Selected Then
                     Dim theObj As ToolStripMenuItem
-                    If TypeName(myMenuItem.Tag) <> "ToolStripSeparator" AndAlso myMenuItem.Tag = sSEMPTY Then
+                    If TypeName(myMenuItem.Tag) <> "Integer" AndAlso myMenuItem.Tag = sSEMPTY Then
                         Try
                             theObj = myMenuItem
                             Dim Myfilter As String

@@ -6,6 +6,7 @@ Namespace Bricscad.ApplicationServices
     Public NotInheritable Class Application
         Shared Sub New()
             MonoSortPatch.Apply()
+            MonoShellOpen.Apply()
         End Sub
         Public Shared ReadOnly Property DocumentManager As New DocumentCollection
         Public Shared ReadOnly Property MainWindow As New Bricscad.Windows.Window
