@@ -747,7 +747,7 @@ Partial Public Class ucLayouts
                 End If
 
                 If ancestorLay Is Nothing Then
-                    myBLM.CreateLayout(newLayoutName)
+                    newTabOrder = CType(myTr.GetObject(myBLM.CreateLayout(newLayoutName), OpenMode.ForRead), Layout).TabOrder
 
                 Else
                     If lFreeName Is Nothing Then

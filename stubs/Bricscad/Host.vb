@@ -7,6 +7,8 @@ Namespace Bricscad.ApplicationServices
         Shared Sub New()
             MonoSortPatch.Apply()
             MonoShellOpen.Apply()
+            MonoCellValidatedOrder.Apply()
+            MonoGridMouse.Apply()
         End Sub
         Public Shared ReadOnly Property DocumentManager As New DocumentCollection
         Public Shared ReadOnly Property MainWindow As New Bricscad.Windows.Window
