@@ -8,7 +8,7 @@ Namespace Bricscad.ApplicationServices
             MonoSortPatch.Apply()
             MonoShellOpen.Apply()
             MonoCellValidatedOrder.Apply()
-            MonoGridMouse.Apply()
+            MonoHitTest.Apply()
         End Sub
         Public Shared ReadOnly Property DocumentManager As New DocumentCollection
         Public Shared ReadOnly Property MainWindow As New Bricscad.Windows.Window

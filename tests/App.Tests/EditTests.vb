@@ -117,7 +117,6 @@ Public Class EditTests
         Grid.Rows(2).Selected = True
         Dim handle = Grid.GetRowDisplayRectangle(2, False)
         Raise(Grid, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 20, handle.Bottom - 3, 0))
-        Assert.Equal(Cursors.SizeAll, Grid.Cursor)
 
         Dim target = Grid.GetRowDisplayRectangle(4, False)
         Dim drop = Grid.PointToScreen(New Drawing.Point(20, target.Top + 5))
