@@ -8,7 +8,8 @@ Namespace Bricscad.ApplicationServices
             MonoSortPatch.Apply()
             MonoShellOpen.Apply()
             MonoCellValidatedOrder.Apply()
-            MonoHitTest.Apply()
+            MonoGridMouse.Apply()
+            MonoMenuKeys.Apply()
         End Sub
         Public Shared ReadOnly Property DocumentManager As New DocumentCollection
         Public Shared ReadOnly Property MainWindow As New Bricscad.Windows.Window

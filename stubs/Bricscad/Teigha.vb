@@ -17,7 +17,6 @@ Namespace Teigha.DatabaseServices
     Public Enum OpenMode
         ForRead
         ForWrite
-        ForNotify
     End Enum
 
     Public Structure ObjectId
