@@ -4,7 +4,7 @@
 ' sets its own cursor after the MouseMove handlers ran, so a cursor that a handler chose is lost; Mono
 ' starts resizing a row from the lower edge of its cells, even a row whose Resizable is False; a click
 ' on the current cell begins editing it whatever the EditMode; and while DoDragDrop runs, Mono still
-' raises MouseMove on the grid. Here RowY and ColumnX are the row's top and the column's left, a
+' raises MouseMove on the controls under the pointer. Here RowY and ColumnX are the row's top and the column's left, a
 ' handler's cursor stays, only resizable rows resize, a click begins editing only in EditOnEnter mode,
 ' and no MouseMove is raised while a drag runs.
 Imports System.Reflection
