@@ -1260,7 +1260,7 @@ Partial Public Class ucLayouts
         ' in the grid and not over header.
         rowToMove = RowUnderMouseToClient(LayoutGridView, New Point(e.X, e.Y))
         If rowToMove Is Nothing Then
-            If e.Y < dragYpos.Y Then
+            If mc.PointToClient(New Point(e.X, e.Y)).Y < dragYpos.Y Then
                 toRowIndex = 0
             Else
                 rowToMove = mc.Rows(mc.Rows.Count - 1)
