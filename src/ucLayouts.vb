@@ -1261,6 +1261,7 @@ Partial Public Class ucLayouts
         rowToMove = RowUnderMouseToClient(LayoutGridView, New Point(e.X, e.Y))
         If rowToMove Is Nothing Then
             If mc.PointToClient(New Point(e.X, e.Y)).Y < dragYpos.Y Then
+                rowToMove = mc.Rows(0)
                 toRowIndex = 0
             Else
                 rowToMove = mc.Rows(mc.Rows.Count - 1)

@@ -109,19 +109,46 @@ Public Class EditTests
         Assert.Equal(Tabs(), Rows())
     End Sub
 
+    Private Shared dropAt As Drawing.Point
+
+    Shared Sub New()
+        Call New HarmonyLib.Harmony("tests.drop").Patch(HarmonyLib.AccessTools.Method(GetType(Control), "DoDragDrop"),
+                                                        New HarmonyLib.HarmonyMethod(GetType(EditTests), NameOf(Dropping)))
+    End Sub
+
+    ''' <summary>
+    ''' Stands for the windowing system's drag loop, which needs a real pointer: DoDragDrop delivers
+    ''' the drop at dropAt and returns.
+    ''' </summary>
+    Public Shared Function Dropping(__instance As Control) As Boolean
+        Raise(__instance, "OnDragDrop", New DragEventArgs(Nothing, 0, dropAt.X, dropAt.Y, DragDropEffects.Move, DragDropEffects.Move))
+        Return False
+    End Function
+
+    ''' <summary>Hovers over the row's handle, presses and moves: the drag drops at this client point.</summary>
+    Private Sub DragByHandle(row As Integer, drop As Drawing.Point)
+        Dim handle = Grid.GetRowDisplayRectangle(row, False)
+        dropAt = Grid.PointToScreen(drop)
+        Raise(Grid, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 20, handle.Bottom - 3, 0))
+        Raise(Grid, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 20, handle.Bottom - 3, 0))
+        Raise(Grid, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 20, handle.Bottom - 2, 0))
+    End Sub
+
     <Fact>
     Public Sub DraggingRowsByTheHandleReordersTheDrawing()
         Open("Sheet-1", "Sheet-2", "Sheet-3", "Sheet-4")
         Press(Keys.F2)
         SelectRow("Sheet-1")
         Grid.Rows(2).Selected = True
-        Dim handle = Grid.GetRowDisplayRectangle(2, False)
-        Raise(Grid, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 20, handle.Bottom - 3, 0))
-
-        Dim target = Grid.GetRowDisplayRectangle(4, False)
-        Dim drop = Grid.PointToScreen(New Drawing.Point(20, target.Top + 5))
-        Raise(Grid, "OnDragDrop", New DragEventArgs(Nothing, 0, drop.X, drop.Y, DragDropEffects.Move, DragDropEffects.Move))
+        DragByHandle(2, New Drawing.Point(20, Grid.GetRowDisplayRectangle(4, False).Top + 5))
         Assert.Equal({"Model", "Sheet-3", "Sheet-4", "Sheet-1", "Sheet-2"}, Rows())
+        Assert.Equal(Rows(), Tabs())
+
+        ' Dropped beside the rows, above where the drag began: right after Model.
+        Grid.ClearSelection()
+        SelectRow("Sheet-4")
+        DragByHandle(2, New Drawing.Point(Grid.Width - 4, Grid.GetRowDisplayRectangle(1, False).Top + 5))
+        Assert.Equal({"Model", "Sheet-4", "Sheet-3", "Sheet-1", "Sheet-2"}, Rows())
         Assert.Equal(Rows(), Tabs())
     End Sub
 
