@@ -482,7 +482,7 @@ Partial Public Class ucLayouts
         End Set
     End Property
 
-    Private Sub cmdEdit_LinkClicked(sender As Object, e As EventArgs) Handles cmdEdit.Click
+    Private Sub cmdEdit_Click(sender As Object, e As EventArgs) Handles cmdEdit.Click
         CheckEditMode = Not CheckEditMode()
     End Sub
 
@@ -651,7 +651,7 @@ Partial Public Class ucLayouts
     ''' hyphen and incremented until an unused name is found. Example: from "Sheet-3", "Sheet-4" is
     ''' tried, and "Sheet-5" if that exists, provided "Sheet-" matches sWords or sWords2.
     ''' </summary>
-    Private Sub cmdNewSheet_Click(sender As Object, e As EventArgs) Handles cmdAdd.Click
+    Private Sub cmdAdd_Click(sender As Object, e As EventArgs) Handles cmdAdd.Click
 
         Dim myRow As DataGridViewRow
         Dim myLayout As Layout
@@ -1179,7 +1179,7 @@ Partial Public Class ucLayouts
     ''' SizeAll cursor and records the selected visible rows. MouseDown with that cursor sets
     ''' CanDrag. The next mouse move then starts the drag.
     ''' </summary>
-    Private Sub yBeginDrag(sender As Object, e As MouseEventArgs) Handles LayoutGridView.MouseMove
+    Private Sub BeginDrag(sender As Object, e As MouseEventArgs) Handles LayoutGridView.MouseMove
 #Enable Warning IDE1006 ' Stili di denominazione
 
         If CanDrag Then
@@ -1226,14 +1226,14 @@ Partial Public Class ucLayouts
 
     End Sub
 
-    Private Sub ElencoModelli_MouseDown(sender As Object, e As MouseEventArgs) Handles LayoutGridView.MouseDown
+    Private Sub LayoutGridView_MouseDown(sender As Object, e As MouseEventArgs) Handles LayoutGridView.MouseDown
         If LayoutGridView.Cursor = Cursors.SizeAll Then
             If e.Button = MouseButtons.Left Then
                 CanDrag = True
             End If
         End If
     End Sub
-    Private Sub ElencoModelli_MouseUp(sender As Object, e As MouseEventArgs) Handles LayoutGridView.MouseUp
+    Private Sub LayoutGridView_MouseUp(sender As Object, e As MouseEventArgs) Handles LayoutGridView.MouseUp
         CanDrag = False
         dragYpos = Nothing
     End Sub
@@ -1403,7 +1403,7 @@ Partial Public Class ucLayouts
     ''' that row. The flag guards against re-entry, because setting each row's height below raises
     ''' this event again.
     ''' </summary>
-    Private Sub LayoutGridView_RowHeigthChanged(sender As Object, e As DataGridViewRowEventArgs) _
+    Private Sub LayoutGridView_RowHeightChanged(sender As Object, e As DataGridViewRowEventArgs) _
             Handles LayoutGridView.RowHeightChanged
         If Not updatingRowsHeight Then
             updatingRowsHeight = True
@@ -1450,7 +1450,7 @@ Partial Public Class ucLayouts
     ''' Focus goes back to the main window whenever the pointer leaves, so keystrokes reach the
     ''' drawing again.
     ''' </summary>
-    Private Sub ps_LostFocus(sender As Object, e As EventArgs) Handles Me.MouseLeave, LayoutGridView.MouseLeave
+    Private Sub ucLayouts_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave, LayoutGridView.MouseLeave
 
         BricscadApp.MainWindow.Focus()
     End Sub
