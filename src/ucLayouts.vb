@@ -27,7 +27,7 @@ Partial Public Class ucLayouts
     End Sub
 
 #Region "Fields / Properties"
-    Private dCellStyleR As DataGridViewCellStyle
+    Private editCellStyle As DataGridViewCellStyle
     Private bwCellStyle As DataGridViewCellStyle
     Private CellStyleNormale As DataGridViewCellStyle
     ''' <summary>
@@ -39,7 +39,7 @@ Partial Public Class ucLayouts
     ''' Read when the control is constructed, so Commands.ps must already exist.
     ''' </summary>
     Private WithEvents mParent As PaletteSet = Commands.ps
-    Private dontOpenStateEventsBefore As Boolean
+    Private ignoreStateEvents As Boolean
     Private closeDelayTimer As Timer = New Timer
     Private updatingRowsHeight As Boolean
     Private editingCell As DataGridViewCell
@@ -47,7 +47,7 @@ Partial Public Class ucLayouts
     ''' <summary>
     ''' 0 is tab order, 1 is name ascending, 2 is name descending. Menu tags 1 to 3 map to these.
     ''' </summary>
-    Private nTabOrderSort As Byte = 0
+    Private nSortMode As Byte = 0
     Private moveRow As DataGridViewRow = Nothing
     ''' <summary>
     ''' Set for the duration of a drag; expandAllRows does nothing while it is set.
@@ -91,7 +91,7 @@ Partial Public Class ucLayouts
     Private Sub mParent_StateChanged(sender As Object, e As PaletteSetStateEventArgs) _
             Handles mParent.StateChanged
         ' Set only during repaint's hide/show toggle.
-        If Not dontOpenStateEventsBefore Then
+        If Not ignoreStateEvents Then
             If e.NewState = StateEventIndex.Show Then
                 ' The grid is rebuilt first while still frozen, then the freeze taken at start-up
                 ' or on hide is released.
@@ -108,7 +108,7 @@ Partial Public Class ucLayouts
     ''' as the current layout.
     ''' </summary>
     Private Sub mNotifier_CurrentLayoutChanged() Handles mNotifier.CurrentLayoutChanged
-        If CheckEditMode() Then
+        If InEditMode() Then
             toggleEditMode(False)
         End If
         If Not Freeze Then
@@ -128,7 +128,7 @@ Partial Public Class ucLayouts
     Private Sub mNotifier_ChangesDone() Handles mNotifier.ChangesDone
         Me.Enabled = True
         ' Sorting is skipped while editing, so the row being edited does not move.
-        If Not CheckEditMode() Then
+        If Not InEditMode() Then
             SortRows()
             Me.Focus()
         End If
@@ -208,10 +208,10 @@ Partial Public Class ucLayouts
         ' Set the selection background color of the style to a darker purple. 
         bwCellStyle.SelectionBackColor = Color.FromArgb(97, 62, 169)
 
-        dCellStyleR = LayoutGridView.DefaultCellStyle.Clone()
+        editCellStyle = LayoutGridView.DefaultCellStyle.Clone()
         CellStyleNormale = LayoutGridView.DefaultCellStyle.Clone()
 
-        dCellStyleR.BackColor = Color.White
+        editCellStyle.BackColor = Color.White
         CellStyleNormale.BackColor = Color.FromKnownColor(KnownColor.ButtonFace)
         CellStyleNormale.ForeColor = Color.Black
 
@@ -219,8 +219,8 @@ Partial Public Class ucLayouts
 
     Private Sub LayoutGridView_DoubleClick(sender As Object, e As EventArgs) _
     Handles LayoutGridView.DoubleClick
-        If Not CheckEditMode() Then
-            CheckEditMode = True
+        If Not InEditMode() Then
+            InEditMode = True
         End If
         LayoutGridView.BeginEdit(True)
     End Sub
@@ -230,7 +230,7 @@ Partial Public Class ucLayouts
     ''' is used for delete and drag.
     ''' </summary>
     Private Sub LayoutGridView_SelectionChanged(sender As Object, e As EventArgs) Handles LayoutGridView.SelectionChanged
-        If Not Freeze AndAlso Not CheckEditMode() Then
+        If Not Freeze AndAlso Not InEditMode() Then
             UpdateCurrentLayoutFromGrid(Nothing, Nothing)
         End If
     End Sub
@@ -250,7 +250,7 @@ Partial Public Class ucLayouts
     Private Sub ManualUpdate(sender As Object, e As EventArgs)
         Freeze = True
         LayoutGridView.Rows.Clear()
-        CheckEditMode = False
+        InEditMode = False
         If ThisDocument() Is Nothing Then
             Freeze = False
             Exit Sub
@@ -344,9 +344,8 @@ Partial Public Class ucLayouts
             gridRow.DefaultCellStyle = curLayoutCellStyle
         Else
 
-            ' isFilteredOut returns True when the layout passes the filter. Rows that fail it are
-            ' hidden only by RunFilter.
-            If isFilteredOut(theLayout) Then
+            ' Rows that fail the filter are hidden only by RunFilter.
+            If isShownByFilter(theLayout) Then
                 SetRowVisible(gridRow, True)
             End If
         End If
@@ -420,11 +419,11 @@ Partial Public Class ucLayouts
             ElseIf myLayout2.TabOrder = 0 Then
                 e.SortResult = 1
 
-            ElseIf nTabOrderSort = 0 Then
+            ElseIf nSortMode = 0 Then
                 ' Never returns 0, so two equal tab orders still get a fixed order.
                 e.SortResult = IIf(myLayout1.TabOrder > myLayout2.TabOrder, 1, -1)
 
-            ElseIf nTabOrderSort = 1 Then
+            ElseIf nSortMode = 1 Then
                 e.SortResult = StrComp(e.CellValue1.ToString().ToUpper(), e.CellValue2.ToString().ToUpper())
             Else
                 e.SortResult = StrComp(e.CellValue2.ToString().ToUpper(), e.CellValue1.ToString().ToUpper())
@@ -435,12 +434,12 @@ Partial Public Class ucLayouts
     End Sub
 
     ''' <summary>
-    ''' Edit mode is stored in the grid's EditMode, so after the first assignment CheckEditMode
+    ''' Edit mode is stored in the grid's EditMode, so after the first assignment InEditMode
     ''' already reports the new state. Leaving edit mode can push the grid selection to the drawing
     ''' before single selection returns.
     ''' </summary>
     Private Sub toggleEditMode(Optional ResetSelection As Boolean = True)
-        If CheckEditMode() Then
+        If InEditMode() Then
             cmdEdit.Text = sEdit
             LayoutGridView.EditMode = DataGridViewEditMode.EditProgrammatically
             Try
@@ -462,28 +461,28 @@ Partial Public Class ucLayouts
             LayoutGridView.MultiSelect = True
             LayoutGridView.EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
             LayoutGridView.BackgroundColor = Color.FromKnownColor(KnownColor.ButtonFace)
-            LayoutGridView.DefaultCellStyle = dCellStyleR
+            LayoutGridView.DefaultCellStyle = editCellStyle
 
         End If
-        mParent.KeepFocus = CheckEditMode()
+        mParent.KeepFocus = InEditMode()
         mnuFilterRedraw()
     End Sub
 #Disable Warning IDE1006 ' Stili di denominazione
-    Private Property CheckEditMode As Boolean
+    Private Property InEditMode As Boolean
 #Enable Warning IDE1006 ' Stili di denominazione
         Get
             Return LayoutGridView.EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
         End Get
         Set(value As Boolean)
             ' Xor makes setting the current value a no-op, so only a real change toggles the mode.
-            If (value Xor Me.CheckEditMode) Then
+            If (value Xor Me.InEditMode) Then
                 toggleEditMode(True)
             End If
         End Set
     End Property
 
     Private Sub cmdEdit_Click(sender As Object, e As EventArgs) Handles cmdEdit.Click
-        CheckEditMode = Not CheckEditMode()
+        InEditMode = Not InEditMode()
     End Sub
 
     Private Sub LayoutGridView_KeyDown(sender As Object, e As KeyEventArgs) Handles LayoutGridView.KeyDown
@@ -492,13 +491,13 @@ Partial Public Class ucLayouts
             ManualUpdate(Nothing, Nothing)
             Exit Sub
         ElseIf e.KeyCode = Keys.F2 Then
-            CheckEditMode = True
+            InEditMode = True
             LayoutGridView.BeginEdit(True)
         ElseIf e.KeyCode = Keys.Escape Then
-            CheckEditMode = False
-        ElseIf CheckEditMode() Then
+            InEditMode = False
+        ElseIf InEditMode() Then
             If e.KeyCode = Keys.Insert Then
-                CheckEditMode = True
+                InEditMode = True
                 cmdAdd.PerformClick()
             End If
         End If
@@ -507,7 +506,7 @@ Partial Public Class ucLayouts
 
     Private Sub LayoutGridView_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs) _
             Handles LayoutGridView.CellBeginEdit
-        CheckEditMode = True
+        InEditMode = True
     End Sub
 
     ''' <summary>
@@ -662,7 +661,7 @@ Partial Public Class ucLayouts
         Dim lFreeName As Layout = Nothing
         Dim myNumber As Int32
 
-        CheckEditMode = False
+        InEditMode = False
 
         ' The 256 check exits before Freeze is raised, so the counter stays balanced.
         If LayoutManager.Current.LayoutCount = 256 Then
@@ -814,12 +813,12 @@ Partial Public Class ucLayouts
 
     ''' <summary>
     ''' Hiding and re-showing the palette forces it to redraw. LockWindowUpdate stops the main
-    ''' window from painting in between. While dontOpenStateEventsBefore is set, StateChanged
+    ''' window from painting in between. While ignoreStateEvents is set, StateChanged
     ''' ignores the hide and show, which would otherwise freeze the grid and rebuild it.
     ''' </summary>
     Private Sub repaint()
         LockWindowUpdate(BricscadApp.MainWindow.Handle)
-        dontOpenStateEventsBefore = True
+        ignoreStateEvents = True
         Commands.ps.Visible = Not Commands.ps.Visible
 
         Try
@@ -827,7 +826,7 @@ Partial Public Class ucLayouts
         Catch ex As Exception
 
         End Try
-        dontOpenStateEventsBefore = False
+        ignoreStateEvents = False
         ' IntPtr.Zero releases the lock taken above.
         LockWindowUpdate(IntPtr.Zero)
         updateStatusBar()
@@ -902,15 +901,15 @@ Partial Public Class ucLayouts
 
         newItem = myMenu.Items.Add(sSortByOrder)
         newItem.Tag = 1
-        If nTabOrderSort = 0 Then newItem.Checked = True
+        If nSortMode = 0 Then newItem.Checked = True
 
         newItem = myMenu.Items.Add(sSortByName)
         newItem.Tag = 2
-        If nTabOrderSort = 1 Then newItem.Checked = True
+        If nSortMode = 1 Then newItem.Checked = True
 
         newItem = myMenu.Items.Add(sSortReverse)
         newItem.Tag = 3
-        If nTabOrderSort = 2 Then newItem.Checked = True
+        If nSortMode = 2 Then newItem.Checked = True
 
         s = New ToolStripSeparator
         myMenu.Items.Add(s)
@@ -965,17 +964,17 @@ Partial Public Class ucLayouts
                     BuildFilterFromMenu()
                     RunFilter()
                 Case 1  'ordine nello spazio carta
-                    nTabOrderSort = 0
+                    nSortMode = 0
                     SortRows()
                 Case 2      'ordine alfabetico
-                    nTabOrderSort = 1
+                    nSortMode = 1
                     SortRows()
                 Case 3      'ordine alfabetico inverso
-                    nTabOrderSort = 2
+                    nSortMode = 2
                     SortRows()
 
                 Case 4      ' inverte stato EditMode
-                    CheckEditMode = Not CheckEditMode()
+                    InEditMode = Not InEditMode()
 
                 Case 5
                     ManualUpdate(Nothing, Nothing)
@@ -1085,7 +1084,7 @@ Partial Public Class ucLayouts
                 If LayoutGridrow.Index <> 0 Then
                     Try
                         myLayout = myTr.GetObject(LayoutGridrow.Tag, OpenMode.ForRead)
-                        LayoutGridrow.Visible = isFilteredOut(myLayout)
+                        LayoutGridrow.Visible = isShownByFilter(myLayout)
 
                     Catch ex As Exception
                         ManualUpdate(Nothing, Nothing)
@@ -1103,7 +1102,7 @@ Partial Public Class ucLayouts
     ''' sCurFilter is a comma-separated list of Like patterns, compared in upper case; any match
     ''' shows the row. Example: "A*, 1?" matches "a1" and "10".
     ''' </summary>
-    Private Function isFilteredOut(myLayout As Layout, Optional ThisRow As Object = Nothing) As Boolean
+    Private Function isShownByFilter(myLayout As Layout, Optional ThisRow As Object = Nothing) As Boolean
 #Enable Warning IDE1006 ' Stili di denominazione
 
         If sCurFilter = sFilterDefaultName Then
