@@ -536,7 +536,7 @@ Partial Public Class ucLayouts
                         Try
                             ' If the lookup succeeds, the name is already taken; if it throws, the
                             ' generic error is shown.
-                            Dim bIsNewLayoutAllrdExisting = lDictLay(tx)
+                            Dim takenId = lDictLay(tx)
                             MsgBox(sModErr1 + tx + sErr3, MsgBoxStyle.OkOnly, sFenrotorWarning)
                         Catch ex2 As Exception
                             MsgBox(sModErr1 + tx + sErr2, MsgBoxStyle.OkOnly, sFenrotorWarning)
@@ -658,7 +658,7 @@ Partial Public Class ucLayouts
         Dim newLayoutName As String
         Dim newTabOrder As Int32
         Dim ancestorLay As Layout = Nothing
-        Dim lFreeName As Layout = Nothing
+        Dim lastSibling As Layout = Nothing
         Dim myNumber As Int32
 
         InEditMode = False
@@ -695,20 +695,20 @@ Partial Public Class ucLayouts
                 End If
 
                 Dim ar2() As String = newLayoutName.Split(New [Char]() {" "c, "-"c})
-                lFreeName = ancestorLay
+                lastSibling = ancestorLay
 
                 If ar2.Length = 1 Then
                     ' A purely numeric name such as "7" clears ar2, so the new names are plain
                     ' numbers: "8", "9" and so on.
                     If IsNumeric(newLayoutName) Then
-                        lFreeName = ancestorLay
+                        lastSibling = ancestorLay
                         myNumber = Val(newLayoutName)
                         ar2 = Nothing
                     End If
                 Else
                     If IsNumeric(ar2(ar2.Length - 1)) Then
                         myNumber = Val(ar2(ar2.Length - 1))
-                        lFreeName = ancestorLay
+                        lastSibling = ancestorLay
                         newLayoutName = newLayoutName.Remove(newLayoutName.Length - ar2(ar2.Length - 1).Length)
 
                     End If
@@ -731,9 +731,9 @@ Partial Public Class ucLayouts
                         If idalter.IsNull Then
                             Exit Do
                         End If
-                        ' lFreeName follows the last existing numbered sibling, so the copy is
+                        ' lastSibling moves on to each existing numbered sibling, so the copy is
                         ' placed after the whole run, not right after the source.
-                        lFreeName = TryCast(myTr.GetObject(idalter, OpenMode.ForRead), Layout)
+                        lastSibling = TryCast(myTr.GetObject(idalter, OpenMode.ForRead), Layout)
                     Catch ex As Exception
                         Exit Do
                     End Try
@@ -749,10 +749,10 @@ Partial Public Class ucLayouts
                     newTabOrder = CType(myTr.GetObject(myBLM.CreateLayout(newLayoutName), OpenMode.ForRead), Layout).TabOrder
 
                 Else
-                    If lFreeName Is Nothing Then
+                    If lastSibling Is Nothing Then
                         newTabOrder = ancestorLay.TabOrder + 1
                     Else
-                        newTabOrder = lFreeName.TabOrder + 1
+                        newTabOrder = lastSibling.TabOrder + 1
 
                     End If
                     myBLM.CloneLayout(ancestorLay.LayoutName, newLayoutName, newTabOrder)
@@ -781,13 +781,13 @@ Partial Public Class ucLayouts
                     Next
                 End If
                 With LayoutGridView
-                    If lFreeName Is Nothing Then
+                    If lastSibling Is Nothing Then
                         myNumber = .Rows.Add()
                         myRow = .Rows(myNumber)
                     Else
                         ' Rows are inserted after the sibling's row. RowByLayout never returns row
-                        ' 0, and lFreeName here always has a non-zero tab order.
-                        Dim sourceRow As DataGridViewRow = RowByLayout(lFreeName)
+                        ' 0, and lastSibling here always has a non-zero tab order.
+                        Dim sourceRow As DataGridViewRow = RowByLayout(lastSibling)
                         .Rows.Insert(sourceRow.Index + 1)
                         myRow = .Rows(sourceRow.Index + 1)
                     End If
@@ -1109,9 +1109,9 @@ Partial Public Class ucLayouts
             Return True
         Else
             If sCurFilter = sFilterForElement Then
-                Dim bElementIsOn As Boolean = isLayoutVisible(myLayout)
-                SetRowVisible(RowByLayout(myLayout), bElementIsOn)
-                Return bElementIsOn
+                Dim bLayoutIsOn As Boolean = isLayoutVisible(myLayout)
+                SetRowVisible(RowByLayout(myLayout), bLayoutIsOn)
+                Return bLayoutIsOn
             Else
 
                 Dim ar() As String = sCurFilter.Split(New Char() {","c})
