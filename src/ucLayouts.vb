@@ -338,7 +338,7 @@ Partial Public Class ucLayouts
         gridRow.Tag = theLayout.ObjectId
         gridRow.Cells(LayoutName.Name).Value = theLayout.LayoutName
         gridRow.DefaultCellStyle = CellStyleNormale
-        If theLayout.LayoutName = sModelacio Then
+        If theLayout.LayoutName = sModelName Then
             gridRow.Resizable = DataGridViewTriState.[True]
             gridRow.ReadOnly = True
             gridRow.DefaultCellStyle = curLayoutCellStyle
@@ -456,7 +456,7 @@ Partial Public Class ucLayouts
             LayoutGridView.BackgroundColor = Color.FromKnownColor(KnownColor.ButtonFace)
             LayoutGridView.DefaultCellStyle = CellStyleNormale
         Else
-            cmdEdit.Text = sBuide
+            cmdEdit.Text = sDone
             ' Several rows can be selected in edit mode, for deleting or dragging a group.
             LayoutGridView.MultiSelect = True
             LayoutGridView.EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
@@ -616,7 +616,7 @@ Partial Public Class ucLayouts
                     Else
                         Try
                             LayoutManager.Current.DeleteLayout(myLay.LayoutName)
-                            ThisEditor().WriteMessage(sErasRow0 + myLay.LayoutName + sDotCrlf)
+                            ThisEditor().WriteMessage(sDeletedLayout + myLay.LayoutName + sDotCrlf)
                             rowsToDel.Add(Myrow)
                         Catch ex As Exception   ' layout non cancellabile: impronta, plot in corso etc)
                             mustWarnUser = True
@@ -635,7 +635,7 @@ Partial Public Class ucLayouts
                 myTr.Commit()
             End If
             If mustWarnUser Then
-                MsgBox(sErasRow1 + warningmsg, MsgBoxStyle.OkOnly, sFenrotorWarning)
+                MsgBox(sDeleteRefused + warningmsg, MsgBoxStyle.OkOnly, sFenrotorWarning)
             End If
         End Using
 
@@ -648,7 +648,8 @@ Partial Public Class ucLayouts
     ''' <summary>
     ''' Adds a numbered copy of the current layout. The trailing number is split off at a space or
     ''' hyphen and incremented until an unused name is found. Example: from "Sheet-3", "Sheet-4" is
-    ''' tried, and "Sheet-5" if that exists, provided "Sheet-" matches sWords or sWords2.
+    ''' tried, and "Sheet-5" if that exists, provided "Sheet-" matches sEndsWithHyphen or
+    ''' sEndsWithSpace.
     ''' </summary>
     Private Sub cmdAdd_Click(sender As Object, e As EventArgs) Handles cmdAdd.Click
 
@@ -714,9 +715,9 @@ Partial Public Class ucLayouts
                     End If
                 End If
 
-                If Not newLayoutName Like sWords _
-                        AndAlso Not newLayoutName Like sWords2 Then
-                    newLayoutName += sLayout2
+                If Not newLayoutName Like sEndsWithHyphen _
+                        AndAlso Not newLayoutName Like sEndsWithSpace Then
+                    newLayoutName += sNumberSeparator
                 End If
                 Do While True
                     myNumber += 1
@@ -872,7 +873,7 @@ Partial Public Class ucLayouts
         ' creazione tasto "Visibili"
         If Commands.bJTBWActive Then
             newItem = myMenu.Items.Add(sFilterNameVis)
-            newItem.Tag = sFilterForElement
+            newItem.Tag = sFilterVisibleName
         End If
 
         Dim Myfilter As String
@@ -892,7 +893,7 @@ Partial Public Class ucLayouts
             s.Tag = -1
         End If
 
-        newItem = myMenu.Items.Add(sAsInPaperspace)
+        newItem = myMenu.Items.Add(sNewFilterItem)
         newItem.Tag = 0
 
         s = New ToolStripSeparator
@@ -953,7 +954,7 @@ Partial Public Class ucLayouts
                     ' The visibility filter is not a pattern, so the default filter is offered as
                     ' the starting text instead.
                     cFilterInput = InputBox(sNewFilter + sNewFilterLabel, sFenrotorWarning,
-                                            IIf(sCurFilter = sFilterForElement, sFilterDefaultName, sCurFilter),
+                                            IIf(sCurFilter = sFilterVisibleName, sFilterDefaultName, sCurFilter),
                                             -1, -1)
 
                     If cFilterInput = sSEMPTY Then
@@ -994,8 +995,8 @@ Partial Public Class ucLayouts
         Else
             If e.ClickedItem.Tag = sFilterDefaultName Then
                 sCurFilter = sFilterDefaultName
-            ElseIf e.ClickedItem.Tag = sFilterForElement Then
-                sCurFilter = sFilterForElement
+            ElseIf e.ClickedItem.Tag = sFilterVisibleName Then
+                sCurFilter = sFilterVisibleName
             Else
                 sCurFilter = IIf(e.ClickedItem.Tag = sSEMPTY, e.ClickedItem.Text, e.ClickedItem.Tag)
             End If
@@ -1108,7 +1109,7 @@ Partial Public Class ucLayouts
         If sCurFilter = sFilterDefaultName Then
             Return True
         Else
-            If sCurFilter = sFilterForElement Then
+            If sCurFilter = sFilterVisibleName Then
                 Dim bLayoutIsOn As Boolean = isLayoutVisible(myLayout)
                 SetRowVisible(RowByLayout(myLayout), bLayoutIsOn)
                 Return bLayoutIsOn
