@@ -10,7 +10,6 @@ Public Module Texts
     Public ReadOnly sManual As String = IO.Path.DirectorySeparatorChar & "LayoutsManual.txt"
 
     ' Status bar: "N layouts, M hidden".
-    Public Const sLayouts As String = " layouts"
     Public Const sLayoutsMid As String = " layouts, "
     Public Const sHidden As String = " hidden"
 

@@ -112,13 +112,7 @@ Partial Public Class ucLayouts
             toggleEditMode(False)
         End If
         If Not Freeze Then
-            Using myTr As Transaction = NewTrans(Nothing)
-                Dim currentId As ObjectId = CurrentLayoutId
-                Dim currentLT As Layout = myTr.GetObject(currentId, OpenMode.ForRead)
-                Dim currentRow As DataGridViewRow = RowByLayout(currentLT)
-                currentId = CurrentLayoutId
-                MakeRowCurrent()
-            End Using
+            MakeRowCurrent()
         End If
     End Sub
 
@@ -655,7 +649,6 @@ Partial Public Class ucLayouts
 
         Dim myRow As DataGridViewRow
         Dim myLayout As Layout
-        Dim lMyTempLayout As Layout
         Dim newLayoutName As String
         Dim newTabOrder As Int32
         Dim ancestorLay As Layout = Nothing
@@ -774,8 +767,7 @@ Partial Public Class ucLayouts
                         If myTempLayout <> myLayout Then
                             If myTempLayout.TabOrder >= newTabOrder Then
                                 myTempLayout.UpgradeOpen()
-                                lMyTempLayout = myTempLayout
-                                lMyTempLayout.TabOrder += 1
+                                myTempLayout.TabOrder += 1
                             End If
 
                         End If
@@ -839,8 +831,6 @@ Partial Public Class ucLayouts
     ''' </summary>
     Private Sub updateStatusBar()
         ' INFORMAZIONI IN FONDO
-        lbStatus.Text = CStr(LayoutGridView.RowCount - 1) + sLayouts
-
         Dim counter As Int32 = 0
         For Each myRow As DataGridViewRow In LayoutGridView.Rows
             If Not myRow.Visible Then
@@ -937,23 +927,19 @@ Partial Public Class ucLayouts
             End If
 
         Next
-        myMenu = Nothing
     End Sub
 
     Private Sub mnuFilter_Click(sender As Object, e As ToolStripItemClickedEventArgs) _
             Handles mnuFilter.ItemClicked
-        Dim nTag As Int32 = mnuFilter.Tag
-
         If TypeName(e.ClickedItem.Tag) = "Integer" Then
 
             Select Case e.ClickedItem.Tag
 
                 Case 0 'nuovo Filtro
                     Dim cFilterInput As String
-                    Dim sNewFilterLabel As String = sFiltInput
                     ' The visibility filter is not a pattern, so the default filter is offered as
                     ' the starting text instead.
-                    cFilterInput = InputBox(sNewFilter + sNewFilterLabel, sFenrotorWarning,
+                    cFilterInput = InputBox(sNewFilter + sFiltInput, sFenrotorWarning,
                                             IIf(sCurFilter = sFilterVisibleName, sFilterDefaultName, sCurFilter),
                                             -1, -1)
 
@@ -1013,7 +999,6 @@ Partial Public Class ucLayouts
     ''' </summary>
     Private Sub BuildFilterFromMenu()
 #Enable Warning IDE1006 ' Stili di denominazione
-        Dim s(-1) As String
         Dim c As String
         Dim r As String = sSEMPTY
         Dim bNewFilterAlreadyExists As Boolean
@@ -1137,11 +1122,10 @@ Partial Public Class ucLayouts
     ''' </summary>
     Private Function RowUnderMouseToClient(sender As DataGridView, thisPoint As Point) As DataGridViewRow
 #Enable Warning IDE1006 ' Stili di denominazione
-        Dim mc As DataGridView = sender
-        thisPoint = mc.PointToClient(thisPoint)
-        Dim rI = mc.HitTest(thisPoint.X, thisPoint.Y).RowIndex
+        thisPoint = sender.PointToClient(thisPoint)
+        Dim rI = sender.HitTest(thisPoint.X, thisPoint.Y).RowIndex
         If rI >= 0 Then
-            Return mc.Rows(rI)
+            Return sender.Rows(rI)
         Else
             Return Nothing
         End If
@@ -1272,7 +1256,6 @@ Partial Public Class ucLayouts
             toRowIndex = rowToMove.Index
         End If
 
-        Dim bWarned As Boolean
         Dim sampleRow As DataGridViewRow = rowToMove
         For Each layRow As DataGridViewRow In selectionWhileDrag
             ' Copies are inserted after the target in recorded order, and the index advances so
@@ -1290,12 +1273,6 @@ Partial Public Class ucLayouts
                 toRowIndex = toRowIndex + 1
             End If
             newRow.Selected = True
-            If Not bWarned Then
-                bWarned = True
-                If newRow.Displayed Then
-
-                End If
-            End If
         Next
         For Each layRow As DataGridViewRow In selectionWhileDrag
             mc.Rows.Remove(layRow)
@@ -1333,7 +1310,6 @@ Partial Public Class ucLayouts
         End If
         ' Writes the new grid order into the drawing's tab order.
         SaveToTabOrders()
-        mc = Nothing
 1:
         dragYpos = Nothing
         expandAllRows(Nothing, Nothing)
@@ -1362,8 +1338,7 @@ Partial Public Class ucLayouts
         Do While True
             index = index + Sense
             If index = -1 Then
-                ExtendRangeBySignedVisibleCount = -1
-                Exit Do
+                Return -1
             End If
             If index >= GridView.Rows.Count Then
                 Return -1
@@ -1413,7 +1388,6 @@ Partial Public Class ucLayouts
             Dim fH As Single = Math.Min(e.Row.Height * 0.6, lbStatus.Font.Size)
             Dim F0 As Font = LayoutGridView.DefaultCellStyle.Font
             Dim F2 As Font = New System.Drawing.Font(F0.Name, fH, F0.Style, F0.Unit)
-            F0 = Nothing
             LayoutGridView.DefaultCellStyle.Font = F2
             bwCellStyle.Font = F2
             For Each Mcr As DataGridViewRow In LayoutGridView.Rows
